@@ -29,11 +29,11 @@ Public Class Timer
         End If
         bgw.WorkerReportsProgress = True
         bgw.WorkerSupportsCancellation = True
-        bgw.RunWorkerAsync()
+        If Not bgw.IsBusy Then bgw.RunWorkerAsync()
     End Sub
 
     Public Sub StopTimer()
-        If stp.IsRunning Then
+        If bgw.IsBusy Then
             bgw.CancelAsync()
         End If
     End Sub
@@ -41,6 +41,7 @@ Public Class Timer
     Private Sub bgw_doWork(ByVal sender As Object, ByVal e As System.ComponentModel.DoWorkEventArgs) Handles bgw.DoWork
         timeBeginPeriod(1)
 
+        Dim priority As ThreadPriority = Thread.CurrentThread.Priority
         Thread.CurrentThread.Priority = ThreadPriority.Highest
         stp.Reset()
         stp.Start()
@@ -64,6 +65,7 @@ Public Class Timer
             If bgw.CancellationPending Or Not AutoReset Then Exit While
         End While
         stp.Stop()
+        Thread.CurrentThread.Priority = priority
 
         timeEndPeriod(1)
     End Sub

@@ -42,6 +42,7 @@ Public Class TimerTests
         Dim clock = Stopwatch.StartNew()
         Pump(5000, Function() ticks.Count >= 10)
         Dim elapsed = clock.ElapsedMilliseconds
+        StartAndClickOK(t) ' again while it runs: keeps running
         t.StopTimer()
         Pump(2000, Function() ticks.Contains(VSProTimer.Timer.Status.Cancelled))
         Pump(300)
@@ -67,11 +68,16 @@ Public Class TimerTests
     End Sub
 
     <Test>
-    Public Sub StopOnATimerNotRunningDoesNothing()
+    Public Sub StopDoesNothingOnATimerNotRunningAndEndsOneJustStarted()
         NewTimer().StopTimer()
         Pump(200)
-
         Assert.That(ticks, [Is].Empty)
+
+        Dim t = NewTimer()
+        StartAndClickOK(t)
+        t.StopTimer()
+        Pump(500)
+        Assert.That(ticks, [Is].EqualTo({VSProTimer.Timer.Status.Cancelled}))
     End Sub
 
     <Test>
