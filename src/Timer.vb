@@ -51,16 +51,16 @@ Public Class Timer
             Thread.Sleep(4)
             If (stp.ElapsedMilliseconds - mark < p_Interval - 5) And Not bgw.CancellationPending Then Continue While
 
-            Dim result As Integer = 1
+            Dim result As Status = Status.Late
             While stp.ElapsedMilliseconds - mark < p_Interval And Not bgw.CancellationPending
-                result = 0 'Busy Waiting
+                result = Status.OK 'Busy Waiting
             End While
 
             If Not bgw.CancellationPending Then
                 mark += p_Interval
                 bgw.ReportProgress(result)
             Else
-                bgw.ReportProgress(2)
+                bgw.ReportProgress(Status.Cancelled)
             End If
             If bgw.CancellationPending Or Not AutoReset Then Exit While
         End While
